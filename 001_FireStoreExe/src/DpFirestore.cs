@@ -339,9 +339,7 @@ namespace FireStoreExe
                     }
                 }
 
-                // This change-time field is spelled "changdate", which is a different field from
-                // the "changedate" written on insert.
-                try { dicUpdateData["changdate"] = DateTime.Now.ToString("yyyy/MM/dd HH:mm"); } catch { dicUpdateData.Add("changdate", DateTime.Now.ToString("yyyy/MM/dd HH:mm")); }
+                try { dicUpdateData["changedate"] = DateTime.Now.ToString("yyyy/MM/dd HH:mm"); } catch { dicUpdateData.Add("changedate", DateTime.Now.ToString("yyyy/MM/dd HH:mm")); }
 
                 int iSuccessCount = 0;
                 // The key field must be among the update pairs, otherwise this throws before the

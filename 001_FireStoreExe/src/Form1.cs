@@ -370,9 +370,9 @@ namespace FireStoreExe
         //
         private async Task QueryExecAsync()
         {
-            // RESULT_RUNNING stays in place when strQueryType is none of the known codes, which
+            // RESULT_FAIL stays in place when strQueryType is none of the known codes, which
             // sends the run to the -1 exit below.
-            int iResult = DpFirestore.RESULT_RUNNING;
+            int iResult = DpFirestore.RESULT_FAIL;
             //
             if (strQueryType.Equals("C"))
             {
