@@ -71,12 +71,11 @@ namespace Google.Cloud.Firestore
         private QuerySnapshot Snapshot()
         {
             IEnumerable<JProperty> docs = (Db.Documents(Path, false)?.Properties() ?? Enumerable.Empty<JProperty>())
-                .Where(p => filters.All(f => f((JObject)p.Value)));
+                .Where(p => filters.All(f => f((JObject)p.Value)) && orderings.All(o => p.Value[o.Key] != null));
             IOrderedEnumerable<JProperty> sorted = null;
             IComparer<JToken> comparer = Comparer<JToken>.Create(OrderValues);
             foreach (KeyValuePair<string, bool> o in orderings)
             {
-                docs = docs.Where(p => p.Value[o.Key] != null);
                 Func<JProperty, JToken> key = p => p.Value[o.Key];
                 if (sorted == null)
                     sorted = o.Value ? docs.OrderByDescending(key, comparer) : docs.OrderBy(key, comparer);
@@ -114,7 +113,8 @@ namespace Google.Cloud.Firestore
                 case JTokenType.Integer:
                 case JTokenType.Float: return 1;
                 case JTokenType.String: return 2;
-                default: return token.Type == JTokenType.Null ? 0 : 3;
+                case JTokenType.Null: return 0;
+                default: return 3;
             }
         }
     }
