@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Security;
 using System.Threading.Tasks;
 using Google.Cloud.Firestore;
 using Newtonsoft.Json;
@@ -204,13 +205,12 @@ namespace FireStoreExe
                                 dicData.Remove("DataDetail2");
                             }
 
-                            // The key value comes from the record's own field, with the numeric
-                            // marker stripped. A record without that field throws here, outside
-                            // the try, and ends the whole upload.
-                            string mainKey = dicData[strPkey.Replace("n'", "")].ToString();
                             try
                             {
-                                
+                                // The key value comes from the record's own field, with the numeric
+                                // marker stripped. A record without that field fails like any other
+                                // write error.
+                                string mainKey = dicData[strPkey.Replace("n'", "")].ToString();
                                 CollectionReference collRef = db.Collection(strMainTable);
                                 // The lookup reuses strPkey with its "n'" prefix, so a numeric key
                                 // is matched as a double, while the document id below is the plain
@@ -252,7 +252,7 @@ namespace FireStoreExe
                         // RESULT_SUCCES.
                         iState = iSuccessCount;
                     }
-                    f.Hide();
+                    f.Close();
                 }
                 else
                 {
@@ -304,7 +304,7 @@ namespace FireStoreExe
                     string[] keyval = strWhere.Split('=');
                     strPkey = keyval[1].Trim();
                 }
-                string[] arrUpdateData = null;
+                string[] arrUpdateData = new string[0];
                 // Only the last non-blank line of the file is used. Any earlier lines are
                 // overwritten.
                 foreach (string line in System.IO.File.ReadLines(strFilePath))
@@ -342,14 +342,13 @@ namespace FireStoreExe
                 try { dicUpdateData["changedate"] = DateTime.Now.ToString("yyyy/MM/dd HH:mm"); } catch { dicUpdateData.Add("changedate", DateTime.Now.ToString("yyyy/MM/dd HH:mm")); }
 
                 int iSuccessCount = 0;
-                // The key field must be among the update pairs, otherwise this throws before the
-                // progress window is shown.
-                string mainKey = dicUpdateData[strPkey.Replace("n'", "")].ToString();
                 MsgForm f = new MsgForm();
                 f.Show();
                 f.ShowMsg("更新中...", 0);
                 try
                 {
+                    // The key field must be among the update pairs, otherwise the update fails.
+                    string mainKey = dicUpdateData[strPkey.Replace("n'", "")].ToString();
                     CollectionReference collRef = db.Collection(strTableName);
                     Query query = SetQuery(collRef, strPkey + "=" + mainKey);
                     QuerySnapshot querySnapshot = await query.GetSnapshotAsync();
@@ -379,7 +378,7 @@ namespace FireStoreExe
                 {
                     iState = iSuccessCount;
                 }
-                f.Hide();
+                f.Close();
             }
             else
             {
@@ -645,7 +644,7 @@ namespace FireStoreExe
                 {
                     sw.Close();
                 }
-                f.Hide();
+                f.Close();
             }
             else
             {
@@ -695,11 +694,11 @@ namespace FireStoreExe
 
                         foreach (var pair in dicData)
                         {
-                            // Map-valued fields are recognised by their type name. All of them go
+                            // Map-valued fields are recognised by their type. All of them go
                             // into a single DataDetail array whatever their key, so the
                             // "dt1"-style keys and the split between detail and detail2 are not
                             // kept.
-                            if (pair.Value.ToString().Contains("System.Collections.Generic.Dictionary"))
+                            if (pair.Value is Dictionary<string, object>)
                             {
                                 if (count3 != 0)
                                 {
@@ -716,12 +715,12 @@ namespace FireStoreExe
                                         strDetail += ",";
                                     }
                                     count4++;
-                                    // Only string values are quoted. Numbers, booleans and other
-                                    // values are written through ToString as they are.
-                                    if(detailpair.Value.GetType().ToString().Equals("System.String"))
-                                        strDetail += "\""+detailpair.Key + "\":\"" + detailpair.Value?.ToString() + "\"";
+                                    // String values are quoted and escaped. Numbers, booleans, null
+                                    // and other values are written in their JSON form.
+                                    if(detailpair.Value is string)
+                                        strDetail += "\""+detailpair.Key + "\":" + JsonConvert.ToString((string)detailpair.Value);
                                     else
-                                        strDetail += "\"" + detailpair.Key + "\":" + detailpair.Value?.ToString();
+                                        strDetail += "\"" + detailpair.Key + "\":" + JsonConvert.SerializeObject(detailpair.Value);
                                 }
                                 strDetail += "}";
                             }
@@ -732,13 +731,13 @@ namespace FireStoreExe
                                     sw.Write(",");
                                 }
                                 count2++;
-                                if (pair.Value.GetType().ToString().Equals("System.String"))
+                                if (pair.Value is string)
                                 {
-                                    sw.Write("\"{0}\":\"{1}\"", pair.Key, pair.Value);
+                                    sw.Write("\"{0}\":{1}", pair.Key, JsonConvert.ToString((string)pair.Value));
                                 }
                                 else
                                 {
-                                    sw.Write("\"{0}\":{1}", pair.Key, pair.Value);
+                                    sw.Write("\"{0}\":{1}", pair.Key, JsonConvert.SerializeObject(pair.Value));
                                 }
                             }
                         }
@@ -803,19 +802,19 @@ namespace FireStoreExe
                     foreach (var pair in dicData)
                     {
 
-                        if (pair.Value.ToString().Contains("System.Collections.Generic.Dictionary"))
+                        if (pair.Value is Dictionary<string, object>)
                         {
                             sw.Write("<DataDetail>");
                             Dictionary<string, object> dicDetail = (Dictionary<string, object>)pair.Value;
                             foreach (var detailpair in dicDetail)
                             {
-                                sw.Write("<{0}>{1}</{0}>", detailpair.Key, detailpair.Value);
+                                sw.Write("<{0}>{1}</{0}>", detailpair.Key, SecurityElement.Escape(detailpair.Value?.ToString()));
                             }
                             sw.Write("</DataDetail>");
                         }
                         else
                         {
-                            sw.Write("<{0}>{1}</{0}>", pair.Key, pair.Value);
+                            sw.Write("<{0}>{1}</{0}>", pair.Key, SecurityElement.Escape(pair.Value?.ToString()));
                         }
                     }
                     sw.WriteLine("</DataItem>");
@@ -889,7 +888,7 @@ namespace FireStoreExe
                 {
                     
                 }
-                f.Hide();
+                f.Close();
             }
             else
             {
@@ -1004,7 +1003,7 @@ namespace FireStoreExe
                         // removed from the field name.
                         if (condition[1].Contains(" desc"))
                         {
-                            query = query.OrderByDescending(condition[1].Replace("n'", "").Replace("desc", "").Trim());
+                            query = query.OrderByDescending(condition[1].Replace("n'", "").Replace(" desc", "").Trim());
                         }
                         else
                         {

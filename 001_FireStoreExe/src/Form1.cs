@@ -1,5 +1,6 @@
 using System;
 using System.Drawing;
+using System.Globalization;
 using System.Windows.Forms;
 using System.Threading.Tasks;
 using Google.Cloud.Firestore;
@@ -56,10 +57,9 @@ namespace FireStoreExe
                 strEqual += ",";
             }
 
-            // The value list is checked on its own rather than by the key list, so an empty or
-            // blank value added early leaves no leading comma and the two lists can fall out of
-            // step.
-            if (!strEqualVal.Trim().Equals(""))
+            // The value list takes a comma whenever the key list did, so the two lists stay in
+            // step even when a value is empty or blank.
+            if (!strEqual.Trim().Equals(""))
             {
                 strEqualVal += ",";
             }
@@ -81,9 +81,9 @@ namespace FireStoreExe
             }
 
             numEqual += numKey;
-            // double.ToString() follows the current culture, so in a culture that writes 1.5 as
-            // "1,5" the decimal comma reads as a list separator.
-            numEqualVal += numVal.ToString();
+            // Numbers are written in the invariant culture, so a decimal comma never reads as a
+            // list separator.
+            numEqualVal += numVal.ToString(CultureInfo.InvariantCulture);
         }
         #endregion
         //
@@ -97,7 +97,7 @@ namespace FireStoreExe
                 strGreaterThan += ",";
             }
 
-            if (!strGreaterThanVal.Trim().Equals(""))
+            if (!strGreaterThan.Trim().Equals(""))
             {
                 strGreaterThanVal += ",";
             }
@@ -119,7 +119,7 @@ namespace FireStoreExe
             }
 
             numGreaterThan += numKey;
-            numGreaterThanVal += numVal.ToString();
+            numGreaterThanVal += numVal.ToString(CultureInfo.InvariantCulture);
         }
         //
         #endregion
@@ -134,7 +134,7 @@ namespace FireStoreExe
                 strGreaterThanOrEqualTo += ",";
             }
 
-            if (!strGreaterThanOrEqualToVal.Trim().Equals(""))
+            if (!strGreaterThanOrEqualTo.Trim().Equals(""))
             {
                 strGreaterThanOrEqualToVal += ",";
             }
@@ -156,7 +156,7 @@ namespace FireStoreExe
             }
 
             numGreaterThanOrEqualTo += numKey;
-            numGreaterThanOrEqualToVal += numVal.ToString();
+            numGreaterThanOrEqualToVal += numVal.ToString(CultureInfo.InvariantCulture);
         }
         #endregion
         //
@@ -170,7 +170,7 @@ namespace FireStoreExe
                 strLessThan += ",";
             }
 
-            if (!strLessThanVal.Trim().Equals(""))
+            if (!strLessThan.Trim().Equals(""))
             {
                 strLessThanVal += ",";
             }
@@ -192,7 +192,7 @@ namespace FireStoreExe
             }
 
             numLessThan += numKey;
-            numLessThanVal += numVal.ToString();
+            numLessThanVal += numVal.ToString(CultureInfo.InvariantCulture);
         }
         //
         #endregion
@@ -207,7 +207,7 @@ namespace FireStoreExe
                 strLessThanOrEqualTo += ",";
             }
 
-            if (!strLessThanOrEqualToVal.Trim().Equals(""))
+            if (!strLessThanOrEqualTo.Trim().Equals(""))
             {
                 strLessThanOrEqualToVal += ",";
             }
@@ -229,7 +229,7 @@ namespace FireStoreExe
             }
 
             numLessThanOrEqualTo += numKey;
-            numLessThanOrEqualToVal += numVal.ToString();
+            numLessThanOrEqualToVal += numVal.ToString(CultureInfo.InvariantCulture);
         }
         #endregion
 

@@ -116,23 +116,28 @@ namespace FireStoreExe.Tests
         [Fact]
         public void ReadJsonExportsDocumentsWithDetails()
         {
-            Upload("C", "orders,dt,dt2", "pkey=ordno", Orders);
+            Upload("C", "orders,dt,dt2", "pkey=ordno", Orders.Replace("\"qty\":5,", "\"qty\":5,\"note\":\"a \\\"b\\\" \\\\ c\",\"paid\":true,\"memo\":null,")
+                .Replace("\"cake\"", "\"cake \\\"x\\\"\",\"hot\":false,\"memo\":null"));
             Assert.Equal(0, Run("RJ", "orders", "ordno=A001", InDir("out.json")));
             JObject result = JObject.Parse(File.ReadAllText(InDir("out.json")));
             Assert.Equal(1, (int)result["DataCount"]);
             Assert.Equal("0000", (string)result["DataResult"]);
             Assert.Equal(5, (int)result["DataItem"][0]["qty"]);
-            Assert.Contains(result["DataItem"][0]["DataDetail"], detail => (string)detail["item"] == "cake");
+            Assert.Equal("a \"b\" \\ c", (string)result["DataItem"][0]["note"]);
+            Assert.True((bool)result["DataItem"][0]["paid"]);
+            Assert.Equal(JTokenType.Null, result["DataItem"][0]["memo"].Type);
+            Assert.Contains(result["DataItem"][0]["DataDetail"], detail => (string)detail["item"] == "cake \"x\"" && !(bool)detail["hot"]);
         }
 
         [Fact]
         public void ReadXmlExportsDocuments()
         {
-            Upload("C", "orders,dt", "pkey=ordno", Orders);
+            Upload("C", "orders,dt", "pkey=ordno", Orders.Replace("\"qty\":12,", "\"qty\":12,\"note\":\"<b> & \",\"memo\":null,"));
             Assert.Equal(0, Run("RX", "orders", "n'qty>10", InDir("out.xml")));
             XElement data = XDocument.Load(InDir("out.xml")).Root;
             Assert.Equal("1", (string)data.Element("DataCount"));
             Assert.Equal("A002", (string)data.Element("DataItem").Element("ordno"));
+            Assert.Equal("<b> & ", (string)data.Element("DataItem").Element("note"));
         }
 
         [Fact]
@@ -193,6 +198,12 @@ namespace FireStoreExe.Tests
             Assert.Equal(253, Run());
             Assert.Equal(255, Run("X", "orders", "ordno=A001", InDir("out.csv"), InDir("fields.txt")));
             Assert.Equal(255, Run("R", "orders"));
+            Assert.Equal(255, Upload("C", "orders", "pkey=ordno", "{\"DataCount\":2,\"DataItem\":[{\"ordno\":\"A001\"},{\"qty\":1}]}"));
+            Assert.StartsWith("ERROR:", File.ReadAllText(InDir("err.txt")));
+            Assert.Equal(new[] { "A001" }, Collection().Properties().Select(p => p.Name));
+            File.WriteAllText(InDir("upd.txt"), "");
+            Assert.Equal(255, Run("U", "orders", "pkey=ordno", InDir("upd.txt"), InDir("err2.txt")));
+            Assert.StartsWith("ERROR:", File.ReadAllText(InDir("err2.txt")));
             File.WriteAllText(InDir("alnovio-firestore.json"), "{\n  \"application_id\": \"app\"\n}\n");
             Assert.Equal(254, Run("RJ", "orders", "ordno=A001", InDir("out.json")));
         }
