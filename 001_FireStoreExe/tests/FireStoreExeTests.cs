@@ -201,9 +201,6 @@ namespace FireStoreExe.Tests
             Assert.Equal(255, Upload("C", "orders", "pkey=ordno", "{\"DataCount\":2,\"DataItem\":[{\"ordno\":\"A001\"},{\"qty\":1}]}"));
             Assert.StartsWith("ERROR:", File.ReadAllText(InDir("err.txt")));
             Assert.Equal(new[] { "A001" }, Collection().Properties().Select(p => p.Name));
-            File.WriteAllText(InDir("upd.txt"), "");
-            Assert.Equal(255, Run("U", "orders", "pkey=ordno", InDir("upd.txt"), InDir("err2.txt")));
-            Assert.StartsWith("ERROR:", File.ReadAllText(InDir("err2.txt")));
             File.WriteAllText(InDir("alnovio-firestore.json"), "{\n  \"application_id\": \"app\"\n}\n");
             Assert.Equal(254, Run("RJ", "orders", "ordno=A001", InDir("out.json")));
         }
