@@ -27,7 +27,7 @@ namespace FireStoreExe
         public static int RESULT_FAIL = -1;
 
         private FirestoreDb db = null;
-        private int iState = 999;
+        private int iState = RESULT_RUNNING;
         private string project_id = "";
         private string application_id = "";
         private string api_key = "";

@@ -414,7 +414,7 @@ namespace FireStoreExe
             }
             else
             {
-                System.Environment.Exit(-1);
+                System.Environment.Exit(DpFirestore.RESULT_FAIL);
             }
         }
         //
