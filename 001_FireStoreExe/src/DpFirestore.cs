@@ -236,7 +236,7 @@ namespace FireStoreExe
                                 // the most recent message. Quotes and backslashes are replaced so
                                 // the message can be embedded by the caller.
                                 StreamWriter sw = new StreamWriter(strFieldPath);
-                                sw.WriteLine("ERROR:{0}", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                                sw.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
                                 sw.Close();
                                 iState = RESULT_FAIL;
                             }
@@ -366,7 +366,7 @@ namespace FireStoreExe
                 catch (Exception e)
                 {
                     StreamWriter sw = new StreamWriter(strFieldPath);
-                    sw.WriteLine("ERROR:{0}", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                    sw.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
                     sw.Close();
                     iState = RESULT_FAIL;
                 }
@@ -483,8 +483,7 @@ namespace FireStoreExe
                                 {
                                     try
                                     {
-                                        string data = dicData[s.Replace("n'", "")].ToString();
-                                        strData += data;
+                                        strData += dicData[s.Replace("n'", "")].ToString();
                                     }
                                     catch
                                     {
@@ -498,8 +497,7 @@ namespace FireStoreExe
                                 {
                                     try
                                     {
-                                        string data = dicData[s].ToString();
-                                        strData += data;
+                                        strData += dicData[s].ToString();
                                     }
                                     catch
                                     {
@@ -537,8 +535,7 @@ namespace FireStoreExe
                                             {
                                                 try
                                                 {
-                                                    string data = dicDetailData[s.Replace("n'", "")].ToString();
-                                                    strData += data;
+                                                    strData += dicDetailData[s.Replace("n'", "")].ToString();
                                                 }
                                                 catch
                                                 {
@@ -549,8 +546,7 @@ namespace FireStoreExe
                                             {
                                                 try
                                                 {
-                                                    string data = dicDetailData[s].ToString();
-                                                    strData += data;
+                                                    strData += dicDetailData[s].ToString();
                                                 }
                                                 catch
                                                 {
@@ -593,8 +589,7 @@ namespace FireStoreExe
                                             {
                                                 try
                                                 {
-                                                    string data = dicDetailData[s.Replace("n'", "")].ToString();
-                                                    strData += data;
+                                                    strData += dicDetailData[s.Replace("n'", "")].ToString();
                                                 }
                                                 catch
                                                 {
@@ -605,8 +600,7 @@ namespace FireStoreExe
                                             {
                                                 try
                                                 {
-                                                    string data = dicDetailData[s].ToString();
-                                                    strData += data;
+                                                    strData += dicDetailData[s].ToString();
                                                 }
                                                 catch
                                                 {
@@ -634,9 +628,9 @@ namespace FireStoreExe
                 {
                     // The error goes both to the output file, after any rows already written, and
                     // to the field file, which is overwritten.
-                    sw.WriteLine("ERROR:{0}", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                    sw.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
                     StreamWriter sw3 = new StreamWriter(strFieldPath);
-                    sw3.WriteLine("ERROR:{0}", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                    sw3.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
                     sw3.Close();
                     iState = RESULT_FAIL;
                 }
@@ -758,7 +752,7 @@ namespace FireStoreExe
                     // On failure, DataResult/DataException follow whatever had already been
                     // written. The closing brace in finally is written on both paths.
                     sw.WriteLine("\"DataResult\":\"9999\",");
-                    sw.WriteLine("\"DataException\":\"{0}\"", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                    sw.WriteLine("\"DataException\":\"{0}\"", e.Message.Replace("\"", "'").Replace("\\", "/"));
                     iState = RESULT_FAIL;
                 }
                 finally
@@ -879,7 +873,7 @@ namespace FireStoreExe
                     StreamWriter sw = new StreamWriter(strFilePath);
                     sw.WriteLine("{");
                     sw.WriteLine("\"DataResult\":\"9999\",");
-                    sw.WriteLine("\"DataException\":\"{0}\"", e.Message.ToString().Replace("\"", "'").Replace("\\", "/"));
+                    sw.WriteLine("\"DataException\":\"{0}\"", e.Message.Replace("\"", "'").Replace("\\", "/"));
                     sw.WriteLine("}");
                     sw.Close();
                     iState = RESULT_FAIL;

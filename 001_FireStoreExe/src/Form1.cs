@@ -421,39 +421,33 @@ namespace FireStoreExe
         //====
         private async Task<int> InsertDataFlow(int UpdateType)
         {
-            int iResult = await dpFirestore.InsertDataAsync(strTableName, strWhere, strFilePath, strFieldPath, UpdateType);
-            return iResult;
+            return await dpFirestore.InsertDataAsync(strTableName, strWhere, strFilePath, strFieldPath, UpdateType);
         }
 
         //R
         private async Task<int> ReadCsvDataFlowAsync()
         {
-            int iResult = await dpFirestore.GetCsvAsync(strTableName, strWhere, strFilePath, strFieldPath);
-            return iResult;
+            return await dpFirestore.GetCsvAsync(strTableName, strWhere, strFilePath, strFieldPath);
         }
         private async Task<int> ReadJsonDataFlowAsync()
         {
-            int iResult = await dpFirestore.GetJsonDataAsync(strTableName, strWhere, strFilePath);
-            return iResult;
+            return await dpFirestore.GetJsonDataAsync(strTableName, strWhere, strFilePath);
         }
         private async Task<int> ReadXmlDataFlowAsync()
         {
-            int iResult = await dpFirestore.GetXmlDataAsync(strTableName, strWhere, strFilePath);
-            return iResult;
+            return await dpFirestore.GetXmlDataAsync(strTableName, strWhere, strFilePath);
         }
         //
         //U
         private async Task<int> UpdateDataFlowAsync()
         {
-            int iResult = await dpFirestore.UpdateDataAsync(strTableName, strWhere, strFilePath, strFieldPath);
-            return iResult;
+            return await dpFirestore.UpdateDataAsync(strTableName, strWhere, strFilePath, strFieldPath);
         }
         //
         //D
         private async Task<int> DeleteDataFlowAsync()
         {
-            int iResult = await dpFirestore.DeleteDataAsync(strTableName, strWhere, strFilePath);
-            return iResult;
+            return await dpFirestore.DeleteDataAsync(strTableName, strWhere, strFilePath);
         }
         //
         #region Windows
