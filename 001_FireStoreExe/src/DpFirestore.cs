@@ -47,23 +47,23 @@ namespace FireStoreExe
             {
                 while (sr.Peek() >= 0)
                 {
-                    string strpeek = sr.ReadLine();
+                    string strLine = sr.ReadLine();
                     // Only the text between the first and second ':' is kept, so a value
                     // containing ':' is cut short for project_id and api_key.
-                    if (strpeek.Contains("project_id") && strpeek.Split(':').Length > 1)
+                    if (strLine.Contains("project_id") && strLine.Split(':').Length > 1)
                     {
-                        project_id = strpeek.Split(':')[1].Replace(",", "").Replace("\"", "").Trim() ;
+                        project_id = strLine.Split(':')[1].Replace(",", "").Replace("\"", "").Trim() ;
                     }
-                    else if(strpeek.Contains("application_id") && strpeek.Split(':').Length > 1)
+                    else if(strLine.Contains("application_id") && strLine.Split(':').Length > 1)
                     {
                         // For application_id, the quotes and the "application_id:" label are
                         // removed rather than splitting on ':'. A ':' inside the value survives
                         // this step.
-                        application_id = strpeek.Replace("\"", "").Replace("application_id:", "").Replace(",", "").Trim() ;
+                        application_id = strLine.Replace("\"", "").Replace("application_id:", "").Replace(",", "").Trim() ;
                     }
-                    else if(strpeek.Contains("api_key") && strpeek.Split(':').Length > 1)
+                    else if(strLine.Contains("api_key") && strLine.Split(':').Length > 1)
                     {
-                        api_key = strpeek.Split(':')[1].Replace(",", "").Replace("\"", "").Trim() ;
+                        api_key = strLine.Split(':')[1].Replace(",", "").Replace("\"", "").Trim() ;
                     }
                 }
                 sr.Close();
@@ -270,23 +270,23 @@ namespace FireStoreExe
         /// database client receives maps. Arrays and scalars are kept as the JSON library produced
         /// them.
         /// </summary>
-        private Dictionary<string, object> deserializeToDictionary(string jo)
+        private Dictionary<string, object> deserializeToDictionary(string json)
         {
-            var values = JsonConvert.DeserializeObject<Dictionary<string, object>>(jo);
-            var values2 = new Dictionary<string, object>();
+            var values = JsonConvert.DeserializeObject<Dictionary<string, object>>(json);
+            var result = new Dictionary<string, object>();
             foreach (var d in values)
             {
                 if (d.Value is JObject)
                 {
-                    values2.Add(d.Key, deserializeToDictionary(d.Value.ToString()));
+                    result.Add(d.Key, deserializeToDictionary(d.Value.ToString()));
                 }
                 else
                 {
-                    values2.Add(d.Key, d.Value);
+                    result.Add(d.Key, d.Value);
 
                 }
             }
-            return values2;
+            return result;
         }
         /// <summary>
         /// Merges name=value pairs into every document whose key field matches. strWhere names the
@@ -325,8 +325,8 @@ namespace FireStoreExe
                         if (s.Split('=')[0].Contains("n'"))
                         {
                             double parsedValue = 0;
-                            bool isChange = double.TryParse(s.Split('=')[1], out parsedValue);
-                            if (isChange)
+                            bool isParsed = double.TryParse(s.Split('=')[1], out parsedValue);
+                            if (isParsed)
                             {
                                 dicUpdateData.Add(s.Split('=')[0].Replace("n'", ""), parsedValue);
                             }
@@ -412,37 +412,37 @@ namespace FireStoreExe
                 {
                     strDetailTable2 = arrTableName[2].Trim();
                 }
-                string temp = "";
+                string strFieldLines = "";
                 // Lines are joined with '#' and split again. Line 1 gives the main fields, line 2
                 // the detail fields and line 3 the detail2 fields. A blank line after the first
                 // content line still adds a '#', which shifts the lines that follow.
                 foreach (string line in System.IO.File.ReadLines(strFieldPath))
                 {
-                    if (!temp.Equals(""))
+                    if (!strFieldLines.Equals(""))
                     {
-                        temp += "#";
+                        strFieldLines += "#";
                     }
                     if (!line.Trim().Equals(""))
                     {
-                        temp += line;
+                        strFieldLines += line;
                     }
 
                 }
-                string[] tempArr = temp.Split('#');
+                string[] arrFieldLines = strFieldLines.Split('#');
                 string[] arrField = null;
                 string[] arrDetailField = null;
                 string[] arrDetailField2 = null;
-                if (tempArr.Length > 0)
+                if (arrFieldLines.Length > 0)
                 {
-                    arrField = tempArr[0].Split(',');
+                    arrField = arrFieldLines[0].Split(',');
                 }
-                if (tempArr.Length > 1)
+                if (arrFieldLines.Length > 1)
                 {
-                    arrDetailField = tempArr[1].Split(',');
+                    arrDetailField = arrFieldLines[1].Split(',');
                 }
-                if (tempArr.Length > 2)
+                if (arrFieldLines.Length > 2)
                 {
-                    arrDetailField2 = tempArr[2].Split(',');
+                    arrDetailField2 = arrFieldLines[2].Split(',');
                 }
 
                 MsgForm f = new MsgForm();
@@ -629,9 +629,9 @@ namespace FireStoreExe
                     // The error goes both to the output file, after any rows already written, and
                     // to the field file, which is overwritten.
                     sw.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
-                    StreamWriter sw3 = new StreamWriter(strFieldPath);
-                    sw3.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
-                    sw3.Close();
+                    StreamWriter swField = new StreamWriter(strFieldPath);
+                    swField.WriteLine("ERROR:{0}", e.Message.Replace("\"", "'").Replace("\\", "/"));
+                    swField.Close();
                     iState = RESULT_FAIL;
                 }
                 finally
@@ -665,23 +665,23 @@ namespace FireStoreExe
                     Query query = SetQuery(collRef, strWhere);
                     QuerySnapshot querySnapshot = await query.GetSnapshotAsync();
 
-                    int count1 = 0;
-                    int count2 = 0;
-                    int count3 = 0;
-                    int count4 = 0;
+                    int itemCount = 0;
+                    int fieldCount = 0;
+                    int detailCount = 0;
+                    int detailFieldCount = 0;
 
                     string strDetail = "";
                     sw.WriteLine("\"DataCount\":{0},", querySnapshot.Documents.LongCount());
                     sw.Write("\"DataItem\":[");
                     foreach (DocumentSnapshot documentSnapshot in querySnapshot.Documents)
                     {
-                        if (count1 != 0)
+                        if (itemCount != 0)
                         {
                             sw.Write(",");
                         }
-                        count1++;
-                        count2 = 0;
-                        count3 = 0;
+                        itemCount++;
+                        fieldCount = 0;
+                        detailCount = 0;
                         strDetail = "";
                         sw.Write("{");
                         Dictionary<string, object> dicData = documentSnapshot.ToDictionary();
@@ -694,21 +694,21 @@ namespace FireStoreExe
                             // kept.
                             if (pair.Value is Dictionary<string, object>)
                             {
-                                if (count3 != 0)
+                                if (detailCount != 0)
                                 {
                                     strDetail += ",";
                                 }
-                                count3++;
-                                count4 = 0;
+                                detailCount++;
+                                detailFieldCount = 0;
                                 strDetail += "{";
                                 Dictionary<string, object> dicDetail = (Dictionary<string, object>)pair.Value;
                                 foreach (var detailpair in dicDetail)
                                 {
-                                    if (count4 != 0)
+                                    if (detailFieldCount != 0)
                                     {
                                         strDetail += ",";
                                     }
-                                    count4++;
+                                    detailFieldCount++;
                                     // String values are quoted and escaped. Numbers, booleans, null
                                     // and other values are written in their JSON form.
                                     if(detailpair.Value is string)
@@ -720,11 +720,11 @@ namespace FireStoreExe
                             }
                             else
                             {
-                                if (count2 != 0)
+                                if (fieldCount != 0)
                                 {
                                     sw.Write(",");
                                 }
-                                count2++;
+                                fieldCount++;
                                 if (pair.Value is string)
                                 {
                                     sw.Write("\"{0}\":{1}", pair.Key, JsonConvert.ToString((string)pair.Value));
@@ -918,8 +918,8 @@ namespace FireStoreExe
                     if (condition[0].Contains("n'"))
                     {
                         double parsedValue = 0;
-                        bool isChange = double.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = double.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.WhereGreaterThanOrEqualTo(condition[0].Replace("n'", ""), parsedValue);
                         }
@@ -939,8 +939,8 @@ namespace FireStoreExe
                     if (condition[0].Contains("n'"))
                     {
                         double parsedValue = 0;
-                        bool isChange = double.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = double.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.WhereLessThanOrEqualTo(condition[0].Replace("n'", ""), parsedValue);
                         }
@@ -956,8 +956,8 @@ namespace FireStoreExe
                     if (condition[0].Contains("n'"))
                     {
                         double parsedValue = 0;
-                        bool isChange = double.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = double.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.WhereGreaterThan(condition[0].Replace("n'", ""), parsedValue);
                         }
@@ -973,8 +973,8 @@ namespace FireStoreExe
                     if (condition[0].Contains("n'"))
                     {
                         double parsedValue = 0;
-                        bool isChange = double.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = double.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.WhereLessThan(condition[0].Replace("n'", ""), parsedValue);
                         }
@@ -1009,8 +1009,8 @@ namespace FireStoreExe
                         // A limit that does not parse as an int is ignored, and the query stays
                         // unlimited.
                         int parsedValue = 0;
-                        bool isChange = int.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = int.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.Limit(parsedValue);
                         }
@@ -1018,8 +1018,8 @@ namespace FireStoreExe
                     else if (condition[0].Contains("n'"))
                     {
                         double parsedValue = 0;
-                        bool isChange = double.TryParse(condition[1], out parsedValue);
-                        if (isChange)
+                        bool isParsed = double.TryParse(condition[1], out parsedValue);
+                        if (isParsed)
                         {
                             query = query.WhereEqualTo(condition[0].Replace("n'", ""), parsedValue);
                         }
