@@ -48,7 +48,7 @@ namespace FireStoreExe
 
         #region Equal
         //-----------------------------------------------------------------------------
-        public void SetEqual(string strKey, string strVal)
+        public void setEqual(string strKey, string strVal)
         {
             // A comma goes in only when the list already has text, so the first key is stored
             // bare: "a", then "a,b" after a second call.
